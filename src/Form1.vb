@@ -1,0 +1,88 @@
+Imports System.IO
+Imports System.Drawing.Imaging
+Imports System.Data.SqlClient
+
+
+Public Class Form1
+
+    Dim ImageAUsar As Image
+
+    Private Sub btnObterImagem_Click(sender As Object, e As EventArgs) Handles btnObterImagem.Click
+        Using Arquivo As New OpenFileDialog With {
+                .Filter = "Jpg (*.jpg)|*.jpg"
+                }
+            If Arquivo.ShowDialog = Windows.Forms.DialogResult.OK Then
+                ' Image.FromFile keeps the file open while the image is in use.
+                ImageAUsar = Image.FromFile(Arquivo.FileName)
+                picImagem.Image = ImageAUsar
+            End If
+
+        End Using
+    End Sub
+    Private Sub btnSalvarImagem_Click(sender As Object, e As EventArgs) Handles btnSalvarImagem.Click
+        Try
+            Using con As New SqlConnection("Data Source=(LocalDB)\v11.0;Initial Catalog=Cadastro;Integrated Security=True")
+                Using com As New SqlCommand("Insert into Impressoes(Imagem) values (@Imagem)", con)
+                    Using imagemStream As New MemoryStream
+                        ' If no picture has been chosen, ImageAUsar is Nothing and this throws;
+                        ' the Catch below reports it.
+                        ImageAUsar.Save(imagemStream, ImageFormat.Jpeg)
+                        Dim imagemArray As Byte()
+                        imagemArray = imagemStream.ToArray
+                        com.Parameters.AddWithValue("@Imagem", imagemArray)
+                        con.Open()
+                        com.ExecuteNonQuery()
+                        MessageBox.Show("Imagem Salva com sucesso.")
+                    End Using
+                End Using
+            End Using
+        Catch ex As Exception
+            MessageBox.Show(" Erro " & ex.Message)
+        End Try
+
+    End Sub
+
+    Private Sub btnRecuperarImagem_Click(sender As Object, e As EventArgs) Handles btnRecuperarImagem.Click
+        Try
+            Dim ImagemID As String = InputBox("Informe o código da Imagem", "Recupera Imagens", "1", 400, 400)
+            ' InputBox returns an empty string when the user cancels.
+            If (String.IsNullOrWhiteSpace(ImagemID)) Then
+                Exit Sub
+            End If
+            Using conn As New SqlConnection("Data Source=(LocalDB)\v11.0;Initial Catalog=Cadastro;Integrated Security=True")
+                Using comm As New SqlCommand("Select Imagem from Impressoes where ID=@ID", conn)
+                    ' Non-numeric text makes Convert.ToInt32 throw, which the Catch reports.
+                    comm.Parameters.AddWithValue("@ID", Convert.ToInt32(ImagemID))
+                    conn.Open()
+                    ' ExecuteScalar returns Nothing when no row has this ID.
+                    Dim imagemArrya As Byte() = comm.ExecuteScalar()
+                    If imagemArrya Is Nothing Then
+                        MessageBox.Show("Imagem não localizada", "Erro")
+                        Exit Sub
+                    End If
+
+                    Dim AgoraTime As DateTime = DateTime.Now
+                    ' The name is the current time as a Windows file time, written with no
+                    ' extension into the working directory; CreateNew throws if a file with that
+                    ' name already exists.
+                    Dim Arquivo As String = Convert.ToString(AgoraTime.ToFileTime)
+                    Dim fileToCreate As FileStream = New FileStream(Arquivo, FileMode.CreateNew, FileAccess.Write)
+
+                    fileToCreate.Write(imagemArrya, 0, imagemArrya.Length)
+                    fileToCreate.Flush()
+                    ' The stream must be closed before Image.FromFile reads the same file back.
+                    fileToCreate.Close()
+
+                    picImagem.Image = Image.FromFile(Arquivo)
+
+
+                End Using
+
+            End Using
+
+        Catch ex As Exception
+            MessageBox.Show(ex.Message)
+
+        End Try
+    End Sub
+End Class
