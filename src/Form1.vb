@@ -21,7 +21,7 @@ Public Class Form1
     End Sub
     Private Sub btnSalvarImagem_Click(sender As Object, e As EventArgs) Handles btnSalvarImagem.Click
         Try
-            Using con As New SqlConnection("Data Source=(LocalDB)\v11.0;Initial Catalog=Cadastro;Integrated Security=True")
+            Using con As New SqlConnection(My.Settings.CadastroConnectionString)
                 Using com As New SqlCommand("Insert into Impressoes(Imagem) values (@Imagem)", con)
                     Using imagemStream As New MemoryStream
                         ' If no picture has been chosen, ImageAUsar is Nothing and this throws;
@@ -49,7 +49,7 @@ Public Class Form1
             If (String.IsNullOrWhiteSpace(ImagemID)) Then
                 Exit Sub
             End If
-            Using conn As New SqlConnection("Data Source=(LocalDB)\v11.0;Initial Catalog=Cadastro;Integrated Security=True")
+            Using conn As New SqlConnection(My.Settings.CadastroConnectionString)
                 Using comm As New SqlCommand("Select Imagem from Impressoes where ID=@ID", conn)
                     ' Non-numeric text makes Convert.ToInt32 throw, which the Catch reports.
                     comm.Parameters.AddWithValue("@ID", Convert.ToInt32(ImagemID))

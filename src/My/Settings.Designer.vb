@@ -43,6 +43,16 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString), _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=(LocalDB)\v11.0;Initial Catalog=Cadastro;Integrated Security=True")> _
+        Public ReadOnly Property CadastroConnectionString() As String
+            Get
+                Return CType(Me("CadastroConnectionString"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -1,0 +1,4 @@
+CREATE TABLE Impressoes (
+    ID INT IDENTITY(1,1) PRIMARY KEY,
+    Imagem VARBINARY(MAX) NOT NULL
+);
