@@ -13,8 +13,11 @@ Public Class Form1
                 }
             If Arquivo.ShowDialog = Windows.Forms.DialogResult.OK Then
                 ' Image.FromFile keeps the file open while the image is in use.
+                Dim Mostrada As Image = picImagem.Image, Escolhida As Image = ImageAUsar
                 ImageAUsar = Image.FromFile(Arquivo.FileName)
                 picImagem.Image = ImageAUsar
+                Mostrada?.Dispose()
+                Escolhida?.Dispose()
             End If
 
         End Using
@@ -73,7 +76,10 @@ Public Class Form1
                     ' The stream must be closed before Image.FromFile reads the same file back.
                     fileToCreate.Close()
 
+                    Dim Mostrada As Image = picImagem.Image
                     picImagem.Image = Image.FromFile(Arquivo)
+                    ' Salvar Imagem still saves the chosen picture.
+                    If Mostrada IsNot ImageAUsar Then Mostrada?.Dispose()
 
 
                 End Using

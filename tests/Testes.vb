@@ -24,7 +24,7 @@ Module Testes
         Iniciar()
         Dim f As Form1 = EscolherImagem()
         SalvarImagem(f)
-        RecuperarImagem()
+        RecuperarImagem(f)
         Console.WriteLine(Passaram & " passed, " & Falharam & " failed")
         Return If(Falharam = 0, 0, 1)
     End Function
@@ -46,6 +46,8 @@ Module Testes
         Dim escolhida As Image = ImagemDe(f)
         Pressionar(f, "btnObterImagem", Nothing)
         Verificar("Escolher Imagem, Cancel leaves the picture", ImagemDe(f) Is escolhida)
+        Pressionar(f, "btnObterImagem", CriarJpeg(400, 300))
+        Verificar("Escolher Imagem again disposes the picture it replaces", Disposta(escolhida))
         Return f
     End Function
 
@@ -65,11 +67,10 @@ Module Testes
         Verificar("Salvar Imagem with no picture stores nothing", LerImpressoes().Count = antes + 1)
     End Sub
 
-    Sub RecuperarImagem()
+    Sub RecuperarImagem(f As Form1)
         Dim linhas As List(Of Byte()) = LerImpressoes()
         Dim arquivos As String() = Directory.GetFiles(".")
-        Dim f As New Form1
-        f.Show()
+        Dim escolhida As Image = ImagemDe(f)
         Verificar("Recuperar Imagem shows no message", Pressionar(f, "btnRecuperarImagem", CStr(linhas.Count)).Count = 0)
         Verificar("Recuperar Imagem shows the picture", ImagemDe(f) IsNot Nothing AndAlso ImagemDe(f).Size = New Size(400, 300))
         Dim novos As String() = Directory.GetFiles(".").Except(arquivos).ToArray()
@@ -79,6 +80,8 @@ Module Testes
         Verificar("Recuperar Imagem, unknown code", Pressionar(f, "btnRecuperarImagem", CStr(linhas.Count + 1)).SequenceEqual({"Erro: Imagem não localizada"}) AndAlso ImagemDe(f) Is mostrada)
         Verificar("Recuperar Imagem, not a number shows an error", Pressionar(f, "btnRecuperarImagem", "abc").Count = 1)
         Verificar("Recuperar Imagem, Cancel does nothing", Pressionar(f, "btnRecuperarImagem", Nothing).Count = 0 AndAlso Directory.GetFiles(".").Length = arquivos.Length + 1)
+        Pressionar(f, "btnRecuperarImagem", "1")
+        Verificar("Recuperar Imagem again disposes only the picture it showed", Disposta(mostrada) AndAlso Not Disposta(escolhida))
     End Sub
 
     ' Presses a button of the form. Each dialog it opens is answered: the answer is typed into its
@@ -105,6 +108,14 @@ Module Testes
         CType(f.Controls(botao), Button).PerformClick()
         relogio.Dispose()
         Return mensagens
+    End Function
+
+    Function Disposta(imagem As Image) As Boolean
+        Try
+            Return imagem.Width = 0
+        Catch ex As ArgumentException
+            Return True
+        End Try
     End Function
 
     Function ImagemDe(f As Form) As Image
