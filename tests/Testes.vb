@@ -41,12 +41,13 @@ Module Testes
     Function EscolherImagem() As Form1
         Dim f As New Form1
         f.Show()
-        Pressionar(f, "btnObterImagem", CriarJpeg(400, 300))
+        Dim jpeg As String = CriarJpeg(400, 300)
+        Pressionar(f, "btnObterImagem", jpeg)
         Verificar("Escolher Imagem shows the chosen picture", ImagemDe(f) IsNot Nothing AndAlso ImagemDe(f).Size = New Size(400, 300))
         Dim escolhida As Image = ImagemDe(f)
         Pressionar(f, "btnObterImagem", Nothing)
         Verificar("Escolher Imagem, Cancel leaves the picture", ImagemDe(f) Is escolhida)
-        Pressionar(f, "btnObterImagem", CriarJpeg(400, 300))
+        Pressionar(f, "btnObterImagem", jpeg)
         Verificar("Escolher Imagem again disposes the picture it replaces", Disposta(escolhida))
         Return f
     End Function
