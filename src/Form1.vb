@@ -58,8 +58,8 @@ Public Class Form1
                     comm.Parameters.AddWithValue("@ID", Convert.ToInt32(ImagemID))
                     conn.Open()
                     ' ExecuteScalar returns Nothing when no row has this ID.
-                    Dim imagemArrya As Byte() = comm.ExecuteScalar()
-                    If imagemArrya Is Nothing Then
+                    Dim imagemArray As Byte() = comm.ExecuteScalar()
+                    If imagemArray Is Nothing Then
                         MessageBox.Show("Imagem não localizada", "Erro")
                         Exit Sub
                     End If
@@ -71,7 +71,7 @@ Public Class Form1
                     Dim Arquivo As String = Convert.ToString(AgoraTime.ToFileTime)
                     Dim fileToCreate As FileStream = New FileStream(Arquivo, FileMode.CreateNew, FileAccess.Write)
 
-                    fileToCreate.Write(imagemArrya, 0, imagemArrya.Length)
+                    fileToCreate.Write(imagemArray, 0, imagemArray.Length)
                     fileToCreate.Flush()
                     ' The stream must be closed before Image.FromFile reads the same file back.
                     fileToCreate.Close()
