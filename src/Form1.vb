@@ -30,9 +30,7 @@ Public Class Form1
                         ' If no picture has been chosen, ImageAUsar is Nothing and this throws;
                         ' the Catch below reports it.
                         ImageAUsar.Save(imagemStream, ImageFormat.Jpeg)
-                        Dim imagemArray As Byte()
-                        imagemArray = imagemStream.ToArray
-                        com.Parameters.AddWithValue("@Imagem", imagemArray)
+                        com.Parameters.AddWithValue("@Imagem", imagemStream.ToArray)
                         con.Open()
                         com.ExecuteNonQuery()
                         MessageBox.Show("Imagem Salva com sucesso.")
@@ -64,11 +62,10 @@ Public Class Form1
                         Exit Sub
                     End If
 
-                    Dim AgoraTime As DateTime = DateTime.Now
                     ' The name is the current time as a Windows file time, written with no
                     ' extension into the working directory; CreateNew throws if a file with that
                     ' name already exists.
-                    Dim Arquivo As String = Convert.ToString(AgoraTime.ToFileTime)
+                    Dim Arquivo As String = Convert.ToString(DateTime.Now.ToFileTime)
                     Dim fileToCreate As FileStream = New FileStream(Arquivo, FileMode.CreateNew, FileAccess.Write)
 
                     fileToCreate.Write(imagemArray, 0, imagemArray.Length)
